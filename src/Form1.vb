@@ -308,7 +308,6 @@ Partial Public Class Form1
 
         Using dialog As New FolderBrowserDialog()
             dialog.Description = "Select the folder to save images"
-            dialog.UseDescriptionForTitle = True
 
             If dialog.ShowDialog(Me) <> DialogResult.OK Then
                 Return
@@ -1901,6 +1900,10 @@ Partial Public Class Form1
         Catch ex As Exception
             WriteErrorLog(ex)
             picPreview.Visible = True
+
+            If _previewWebView IsNot Nothing Then
+                _previewWebView.Visible = False
+            End If
         End Try
 
         UpdatePageIndicators()
