@@ -29,8 +29,7 @@ Public Class DocumentJobsTests
 
     <Fact>
     Public Sub Open_AFileThatIsNoPdfRaisesPdfiumViewerPdfException()
-        Dim notPdf = Path.GetTempFileName()
-        File.WriteAllText(notPdf, "not a pdf")
+        Dim notPdf = MakeNotPdf()
 
         Using form = OpenForm()
             Dim ex = Assert.Throws(Of PdfiumViewer.PdfException)(Sub() CallPrivate(form, "LoadWorkingPdf", notPdf, False))
@@ -61,8 +60,7 @@ Public Class DocumentJobsTests
 
     <Fact>
     Public Sub Merge_AnUnreadablePdfRaisesITextPdfException()
-        Dim notPdf = Path.GetTempFileName()
-        File.WriteAllText(notPdf, "not a pdf")
+        Dim notPdf = MakeNotPdf()
 
         Assert.Throws(Of iText.Kernel.Exceptions.PdfException)(Sub() PdfProcessor.LoadPageInfos(notPdf))
         Assert.Throws(Of iText.Kernel.Exceptions.PdfException)(Sub() PdfProcessor.MergePdfFiles(Nothing, {New PdfAppendRequest(notPdf, New List(Of Integer)())}, Path.GetTempFileName()))

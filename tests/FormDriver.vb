@@ -30,13 +30,13 @@ Friend Module FormDriver
         Return form
     End Function
 
-    Friend Sub Pump(Optional doneWhen As Func(Of Boolean) = Nothing)
+    Friend Sub Pump(doneWhen As Func(Of Boolean))
         Dim deadline = DateTime.Now.AddSeconds(10)
 
         Do
             Application.DoEvents()
             Thread.Sleep(10)
-        Loop Until (doneWhen IsNot Nothing AndAlso doneWhen()) OrElse DateTime.Now > deadline
+        Loop Until doneWhen() OrElse DateTime.Now > deadline
     End Sub
 
     Friend Function CallPrivate(target As Object, name As String, ParamArray args As Object()) As Object
@@ -92,6 +92,12 @@ Friend Module FormDriver
         Dim document = CType(GetField(form, "_pdfDocument"), PdfiumViewer.PdfDocument)
         Dim pages = CType(GetField(form, "_pageModels"), List(Of PdfPageInfo))
         Return pages.Select(Function(page) document.PageSizes(page.SourcePageIndex).Width).ToArray()
+    End Function
+
+    Friend Function MakeNotPdf() As String
+        Dim textPath = Path.GetTempFileName()
+        File.WriteAllText(textPath, "not a pdf")
+        Return textPath
     End Function
 
     ''' <summary>
