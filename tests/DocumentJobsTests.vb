@@ -121,14 +121,16 @@ Public Class DocumentJobsTests
         Using form = OpenPdf(pdf)
             SelectPages(form, 1)
             form.btnRotate90.PerformClick()
+            SelectPages(form, 2)
+            form.btnMoveUp.PerformClick()
             SelectPages(form, 0)
             AnswerDialogs(DialogResult.Yes, Sub() form.btnDeletePages.PerformClick())
             PdfProcessor.SavePagesAsNewPdf(CStr(GetField(form, "_currentWorkingPdfPath")), CType(GetField(form, "_pageModels"), List(Of PdfPageInfo)), copyPath)
         End Using
 
         Using copy = PdfReader.Open(copyPath, PdfDocumentOpenMode.Import)
-            Assert.Equal({400.0, 500.0}, copy.Pages.Cast(Of PdfSharp.Pdf.PdfPage)().Select(Function(page) page.Width.Point))
-            Assert.Equal({180, 0}, copy.Pages.Cast(Of PdfSharp.Pdf.PdfPage)().Select(Function(page) page.Rotate))
+            Assert.Equal({500.0, 400.0}, copy.Pages.Cast(Of PdfSharp.Pdf.PdfPage)().Select(Function(page) page.Width.Point))
+            Assert.Equal({0, 180}, copy.Pages.Cast(Of PdfSharp.Pdf.PdfPage)().Select(Function(page) page.Rotate))
         End Using
         Assert.Equal(original, File.ReadAllBytes(pdf))
     End Sub
