@@ -86,23 +86,33 @@ Public Module PdfProcessor
     End Sub
 
     ''' <summary>
-    ''' PDFsharp reads JPEG, PNG and BMP files itself but refuses TIFF, so each TIFF frame is handed
-    ''' on as BMP, which keeps the frame's resolution: 96 DPI where the file gives none.
+    ''' PDFsharp reads most JPEG, PNG and BMP files itself but refuses TIFF and some others (RLE or
+    ''' OS/2 BMP, 1- or 2-bit PNG, CMYK JPEG), so System.Drawing reads those and hands each frame on as
+    ''' BMP, which keeps the frame's resolution: 96 DPI where the file gives none.
     ''' </summary>
     Private Iterator Function LoadImages(imagePath As String) As IEnumerable(Of XImage)
         Dim extension = Path.GetExtension(imagePath).ToLowerInvariant()
 
         If extension <> ".tif" AndAlso extension <> ".tiff" Then
-            Yield XImage.FromFile(imagePath)
-            Return
+            Dim pdfSharpImage As XImage = Nothing
+
+            Try
+                pdfSharpImage = XImage.FromFile(imagePath)
+            Catch ex As InvalidOperationException
+            End Try
+
+            If pdfSharpImage IsNot Nothing Then
+                Yield pdfSharpImage
+                Return
+            End If
         End If
 
-        Using tiff = Image.FromFile(imagePath)
-            For frame = 0 To tiff.GetFrameCount(FrameDimension.Page) - 1
-                tiff.SelectActiveFrame(FrameDimension.Page, frame)
+        Using picture = Image.FromFile(imagePath)
+            For frame = 0 To picture.GetFrameCount(FrameDimension.Page) - 1
+                picture.SelectActiveFrame(FrameDimension.Page, frame)
 
-                Using frameBitmap As New Bitmap(tiff)
-                    frameBitmap.SetResolution(If(tiff.HorizontalResolution > 0, tiff.HorizontalResolution, 96), If(tiff.VerticalResolution > 0, tiff.VerticalResolution, 96))
+                Using frameBitmap As New Bitmap(picture)
+                    frameBitmap.SetResolution(If(picture.HorizontalResolution > 0, picture.HorizontalResolution, 96), If(picture.VerticalResolution > 0, picture.VerticalResolution, 96))
                     Dim bmpStream As New MemoryStream()
                     frameBitmap.Save(bmpStream, ImageFormat.Bmp)
                     bmpStream.Position = 0

@@ -95,7 +95,9 @@ Public Class DocumentJobsTests
             End Using
         Next
 
-        ' A 48 x 96 TIFF of two frames with no resolution given.
+        ' A 120 x 96 black-and-white PNG, which PDFsharp refuses, and a 48 x 96 TIFF of two frames;
+        ' neither gives a resolution.
+        imagePaths.Add(Path.Combine(AppContext.BaseDirectory, "data", "monochrome.png"))
         imagePaths.Add(Path.Combine(AppContext.BaseDirectory, "data", "frames.tiff"))
 
         Using form = OpenForm()
@@ -103,8 +105,9 @@ Public Class DocumentJobsTests
             PdfProcessor.CreatePdfFromImages(imagePaths, outputPath)
             CallPrivate(form, "LoadWorkingPdf", outputPath, True)
 
-            ' JPEG and PNG files that give no resolution are taken at 72 DPI, the BMP at its 96.
-            Assert.Equal({192.0, 192.0, 144.0, 36.0, 36.0}, ShownPageWidths(form).Select(Function(width) Math.Round(width)))
+            ' PDFsharp takes the JPEG and PNG files, which give no resolution, at 72 DPI and the BMP at
+            ' its 96; the files that System.Drawing reads are taken at 96 DPI.
+            Assert.Equal({192.0, 192.0, 144.0, 90.0, 36.0, 36.0}, ShownPageWidths(form).Select(Function(width) Math.Round(width)))
         End Using
     End Sub
 
