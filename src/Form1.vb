@@ -178,7 +178,11 @@ Partial Public Class Form1
                 Return
             End If
 
-            LoadWorkingPdf(dialog.FileName, False)
+            Try
+                LoadWorkingPdf(dialog.FileName, False)
+            Catch ex As Exception
+                ShowFriendlyError($"Unable to open the selected PDF file: {dialog.FileName}", ex)
+            End Try
         End Using
     End Sub
 
@@ -656,13 +660,23 @@ Partial Public Class Form1
     End Sub
 
     ''' <summary>
-    ''' Disposes the old document and preview first, then loads the new one. The Pdfium document and
-    ''' the page models are built from the same file, so every SourcePageIndex indexes
-    ''' _pdfDocument.PageSizes. The viewer is pointed at the file itself, which avoids writing a
-    ''' temporary copy until the pages are edited. The dirty flag makes the next preview reopen the
-    ''' document.
+    ''' Reads the new file first, so a file that can't be read leaves the open document as it was,
+    ''' then disposes the old document and preview. The Pdfium document and the page models are built
+    ''' from the same file, so every SourcePageIndex indexes _pdfDocument.PageSizes. The viewer is
+    ''' pointed at the file itself, which avoids writing a temporary copy until the pages are edited.
+    ''' The dirty flag makes the next preview reopen the document.
     ''' </summary>
     Private Sub LoadWorkingPdf(filePath As String, trackAsTemp As Boolean)
+        Dim pdfDocument = PdfiumViewer.PdfDocument.Load(filePath)
+        Dim pageModels As List(Of PdfPageInfo)
+
+        Try
+            pageModels = PdfProcessor.LoadPageInfos(filePath)
+        Catch
+            pdfDocument.Dispose()
+            Throw
+        End Try
+
         ClearPdfDocument()
         ClearPreviewImage()
 
@@ -670,9 +684,9 @@ Partial Public Class Form1
             _tempFiles.Add(filePath)
         End If
 
-        _pdfDocument = PdfiumViewer.PdfDocument.Load(filePath)
+        _pdfDocument = pdfDocument
         _currentWorkingPdfPath = filePath
-        _pageModels = PdfProcessor.LoadPageInfos(filePath)
+        _pageModels = pageModels
         _currentPreviewPdfPath = filePath
         _viewerDocumentDirty = True
         RefreshThumbnailList(0)
@@ -1470,8 +1484,9 @@ Partial Public Class Form1
     ''' <summary>
     ''' Moves each selected page one place. Moving up walks the pages in ascending order and moving
     ''' down in descending order, so one swap does not disturb a page that has not been handled yet.
-    ''' A page is skipped when it is already at the edge or when its neighbour in that direction was
-    ''' also selected. Selected indexes {2, 5} moved up become {1, 4}; {0, 3} become {0, 2}.
+    ''' A page is skipped when it is already at the edge or when the place in that direction holds a
+    ''' selected page that did not move. Selected indexes {2, 5} moved up become {1, 4}; {0, 3}
+    ''' become {0, 2}; {2, 3} become {1, 2}.
     ''' </summary>
     Private Sub MoveSelectedPages(offset As Integer)
         If Not EnsureDocumentLoaded() Then
@@ -1489,7 +1504,7 @@ Partial Public Class Form1
         If offset < 0 Then
             For idx = 0 To selectedIndices.Count - 1
                 Dim currentIndex = selectedIndices(idx)
-                If currentIndex = 0 OrElse selectedIndices.Contains(currentIndex - 1) Then
+                If currentIndex = 0 OrElse resultingSelection.Contains(currentIndex - 1) Then
                     Continue For
                 End If
 
@@ -1499,7 +1514,7 @@ Partial Public Class Form1
         Else
             For idx = selectedIndices.Count - 1 To 0 Step -1
                 Dim currentIndex = selectedIndices(idx)
-                If currentIndex >= _pageModels.Count - 1 OrElse selectedIndices.Contains(currentIndex + 1) Then
+                If currentIndex >= _pageModels.Count - 1 OrElse resultingSelection.Contains(currentIndex + 1) Then
                     Continue For
                 End If
 

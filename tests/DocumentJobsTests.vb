@@ -28,12 +28,14 @@ Public Class DocumentJobsTests
     End Sub
 
     <Fact>
-    Public Sub Open_AFileThatIsNoPdfRaisesPdfiumViewerPdfException()
+    Public Sub Open_AFileThatIsNoPdfRaisesPdfiumViewerPdfException_AndKeepsTheOpenDocument()
         Dim notPdf = MakeNotPdf()
 
-        Using form = OpenForm()
+        Using form = OpenPdf(MakePdf(300, 400))
             Dim ex = Assert.Throws(Of PdfiumViewer.PdfException)(Sub() CallPrivate(form, "LoadWorkingPdf", notPdf, False))
             Assert.Contains("not a PDF", ex.Message)
+            Assert.Equal({300.0F, 400.0F}, ShownPageWidths(form))
+            Assert.Equal(2, form.lstPages.Items.Count)
         End Using
     End Sub
 
@@ -157,7 +159,7 @@ Public Class DocumentJobsTests
     End Sub
 
     <Fact>
-    Public Sub Move_SkipsPagesAtTheEdgeOrBesideAnotherSelectedPage()
+    Public Sub Move_SkipsPagesAtTheEdgeOrBesideASelectedPageThatStays_AndMovesAdjacentPagesTogether()
         Using form = OpenPdf(MakePdf(100, 200, 300, 400, 500, 600))
             SelectPages(form, 2, 5)
             form.btnMoveUp.PerformClick()
@@ -172,6 +174,15 @@ Public Class DocumentJobsTests
             SelectPages(form, 4, 5)
             form.btnMoveDown.PerformClick()
             Assert.Equal({100.0F, 300.0F, 400.0F, 200.0F, 600.0F, 500.0F}, ShownPageWidths(form))
+
+            SelectPages(form, 2, 3)
+            form.btnMoveUp.PerformClick()
+            Assert.Equal({100.0F, 400.0F, 200.0F, 300.0F, 600.0F, 500.0F}, ShownPageWidths(form))
+            Assert.Equal({1, 2}, form.lstPages.SelectedIndices.Cast(Of Integer)())
+
+            form.btnMoveDown.PerformClick()
+            Assert.Equal({100.0F, 300.0F, 400.0F, 200.0F, 600.0F, 500.0F}, ShownPageWidths(form))
+            Assert.Equal({2, 3}, form.lstPages.SelectedIndices.Cast(Of Integer)())
         End Using
     End Sub
 
