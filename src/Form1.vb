@@ -20,7 +20,7 @@ Partial Public Class Form1
     ''' nothing under this host goes to the network. The trailing slash matters because the shell
     ''' and document URIs are built by appending relative paths directly to it.
     ''' </summary>
-    Private Const ViewerHostBaseUrl As String = "https://pdfstudio.invalid/"
+    Private Const ViewerHostBaseUrl As String = "https://" & ViewerHostName & "/"
     ''' <summary>
     ''' The Pdfium document opened from _currentWorkingPdfPath. It renders thumbnails, the bitmap
     ''' preview, exported images and printed pages, and its PageSizes are indexed by
