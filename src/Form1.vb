@@ -265,9 +265,8 @@ Partial Public Class Form1
                 Return
             End If
 
-            Dim imagePaths = dialog.FileNames.ToList()
             Dim outputPath = CreateTempPdfPath()
-            PdfProcessor.CreatePdfFromImages(imagePaths, outputPath)
+            PdfProcessor.CreatePdfFromImages(dialog.FileNames, outputPath)
             LoadWorkingPdf(outputPath, True)
             SetStatus("PDF created from the selected images.")
         End Using
@@ -879,7 +878,6 @@ Partial Public Class Form1
     ''' 776x600.
     ''' </summary>
     Private Function RenderPageBitmap(pageInfo As PdfPageInfo, targetWidth As Integer, targetHeight As Integer) As Bitmap
-        Dim sourceIndex = pageInfo.SourcePageIndex
         Dim pageSize = GetDisplayPageSize(pageInfo)
         Dim maxWidth = Math.Max(100, targetWidth)
         Dim maxHeight = Math.Max(100, targetHeight)
@@ -906,7 +904,7 @@ Partial Public Class Form1
 
         ' Renders at 96 DPI and includes annotations. The caller owns the returned bitmap and must
         ' dispose it.
-        Dim renderedBitmap = CType(_pdfDocument.Render(sourceIndex, renderWidth, renderHeight, 96, 96, PdfRenderFlags.Annotations), Bitmap)
+        Dim renderedBitmap = CType(_pdfDocument.Render(pageInfo.SourcePageIndex, renderWidth, renderHeight, 96, 96, PdfRenderFlags.Annotations), Bitmap)
         ' Stores 96 DPI in the bitmap so saved images and DrawImage calls treat it at that
         ' resolution.
         renderedBitmap.SetResolution(96, 96)
@@ -1738,9 +1736,7 @@ Partial Public Class Form1
     ''' before the items are added, means fit-width.
     ''' </summary>
     Private Function GetPreviewMode() As PreviewMode
-        Dim selectedIndex = cboViewMode.SelectedIndex
-
-        If selectedIndex = 1 Then
+        If cboViewMode.SelectedIndex = 1 Then
             Return PreviewMode.CustomZoom
         End If
 
